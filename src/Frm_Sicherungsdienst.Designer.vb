@@ -419,6 +419,9 @@ Partial Class Frm_Sicherungsdienst
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "Frm_Sicherungsdienst"
+        ' Hidden from the taskbar from the start: under Mono, a change of ShowInTaskbar while Load
+        ' still shows the window recreates it there and hangs.
+        Me.ShowInTaskbar = False
         Me.SizeGripStyle = System.Windows.Forms.SizeGripStyle.Hide
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "TorleVia Sicherungsdienst konfigurieren (Version 2021)"

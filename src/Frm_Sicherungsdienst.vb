@@ -4,6 +4,7 @@ Public Class Frm_Sicherungsdienst
     Public OldDatenPfad As String
     Public CountDown As Integer = 0
     Public CountDownRegelmaessig As Integer = 0
+    Private Geladen As Boolean
 
     Private Sub Farbverlauf_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         Dim myWidth As Integer = DirectCast(sender, Control).Width - 1
@@ -75,6 +76,9 @@ Public Class Frm_Sicherungsdienst
     End Sub
 
     Private Sub Frm_Sicherungsdienst_Load(sender As Object, e As EventArgs) Handles Me.Load
+        ' Mono raises Load again whenever ShowInTaskbar recreates the window; the start runs once.
+        If Geladen Then Exit Sub
+        Geladen = True
         ' The running process counts itself, so only more than one process with this name means
         ' another instance.
         If Anwendung_läuft(System.Diagnostics.Process.GetCurrentProcess.MainModule.ModuleName) Then
