@@ -227,6 +227,7 @@ Public Class Frm_Sicherungsdienst
     End Sub
 
     Private Sub Btn_quellpfad_Click(sender As Object, e As EventArgs) Handles Btn_quellpfad.Click
+        OldDatenPfad = Textbox_Quellpfad.Text
         FolderBrowserDialog1.ShowNewFolderButton = True
         FolderBrowserDialog1.RootFolder = System.Environment.SpecialFolder.MyComputer
         FolderBrowserDialog1.ShowDialog()
@@ -507,6 +508,7 @@ Public Class Frm_Sicherungsdienst
     End Sub
 
     Private Sub Btn_quellpfad2_Click(sender As Object, e As EventArgs) Handles Btn_quellpfad2.Click
+        OldDatenPfad = Textbox_Quellpfad2.Text
         FolderBrowserDialog1.ShowNewFolderButton = True
         FolderBrowserDialog1.RootFolder = System.Environment.SpecialFolder.MyComputer
         FolderBrowserDialog1.ShowDialog()
