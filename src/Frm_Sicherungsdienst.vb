@@ -366,7 +366,7 @@ Public Class Frm_Sicherungsdienst
         ElseIf InStr(LCase(My.Settings.FlexX_Datenverzeichnis2), "auftrag") <> 0 Then
             sicherungsname = "Auftrag_Sicherung_" + Environment.MachineName + "_" + Now.ToShortDateString + ".zip"
         Else 'Unbekannter Ordnername
-            sicherungsname = "1.Sicherung_" + Environment.MachineName + "_" + Now.ToShortDateString + ".zip"
+            sicherungsname = "2.Sicherung_" + Environment.MachineName + "_" + Now.ToShortDateString + ".zip"
         End If
         NotifyIcon1.BalloonTipText = "Sicherung in " & System.IO.Path.Combine(My.Settings.BackupOrdner, sicherungsname) & " wird durchgeführt ..."
         NotifyIcon1.ShowBalloonTip(30000)
