@@ -5,6 +5,7 @@ Public Class Frm_Sicherungsdienst
     Public CountDown As Integer = 0
     Public CountDownRegelmaessig As Integer = 0
     Private Geladen As Boolean
+    Private ErsterSicherungsname As String
 
     Private Sub Farbverlauf_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         Dim myWidth As Integer = DirectCast(sender, Control).Width - 1
@@ -14,15 +15,13 @@ Public Class Frm_Sicherungsdienst
 
         ' The gradient ends at twice the width, so the right edge only reaches about half way to
         ' white.
-        e.Graphics.FillRectangle(
-        New System.Drawing.Drawing2D.LinearGradientBrush(
+        Using Verlauf As New System.Drawing.Drawing2D.LinearGradientBrush(
         New Point(startX, startY),
         New Point(startX + (myWidth * 2), startY),
-        DirectCast(sender, Control).BackColor, Color.White),
-        startX, startY, myWidth, myHeight)
-        e.Graphics.DrawRectangle(
-        New System.Drawing.Pen(Color.Gray, 1),
-        New Rectangle(startX, startY, myWidth, myHeight))
+        DirectCast(sender, Control).BackColor, Color.White), Rahmen As New System.Drawing.Pen(Color.Gray, 1)
+            e.Graphics.FillRectangle(Verlauf, startX, startY, myWidth, myHeight)
+            e.Graphics.DrawRectangle(Rahmen, New Rectangle(startX, startY, myWidth, myHeight))
+        End Using
     End Sub
 
     Private Sub Btn_schließen_Click(sender As Object, e As EventArgs) Handles Btn_schließen.Click
@@ -178,15 +177,16 @@ Public Class Frm_Sicherungsdienst
         Dim OldTextField As String = TextBox_Datenordner.Text
         FolderBrowserDialog1.ShowNewFolderButton = True
         FolderBrowserDialog1.RootFolder = System.Environment.SpecialFolder.MyComputer
-        FolderBrowserDialog1.ShowDialog()
-        TextBox_Datenordner.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then TextBox_Datenordner.Text = FolderBrowserDialog1.SelectedPath
         If TextBox_Datenordner.Text = "" Then TextBox_Datenordner.Text = OldTextField
-        ' Target plus "\" is compared against the source, which is stored with a trailing
-        ' backslash, to reject a target equal to or inside the source. Otherwise each archive
-        ' would include all earlier ones. Example: source "C:\Data\" and target "C:\Data\Backup"
-        ' give "C:\Data\Backup\", which starts with the source. With no source set the prefix is
-        ' empty and every target is rejected.
-        If Microsoft.VisualBasic.Left(TextBox_Datenordner.Text & "\", Len(My.Settings.FlexX_Datenverzeichnis)) = My.Settings.FlexX_Datenverzeichnis Then
+        ' Target plus "\" is compared against the source plus a trailing backslash, to reject a
+        ' target equal to or inside the source. Otherwise each archive would include all earlier
+        ' ones. Example: source "C:\Data" and target "C:\Data\Backup" give "C:\Data\Backup\", which
+        ' starts with "C:\Data\", while "C:\Data2" does not. With no source set the prefix is empty
+        ' and every target is rejected.
+        Dim Datenverzeichnis As String = My.Settings.FlexX_Datenverzeichnis
+        If Datenverzeichnis <> "" And Microsoft.VisualBasic.Right(Datenverzeichnis, 1) <> "\" Then Datenverzeichnis += "\"
+        If Microsoft.VisualBasic.Left(TextBox_Datenordner.Text & "\", Len(Datenverzeichnis)) = Datenverzeichnis Then
             MessageBox.Show("Achtung, Sie sollten keinesfalls die Sicherung in den TorleVia FlexX Datenordner machen, da sich sonst die Datenmenge bei jeder Sicherung potenziert." & vbNewLine & vbNewLine & "Wählen Sie einen anderen Sicherungsordner!",
                             "Ordner nicht zulässig", MessageBoxButtons.OK, MessageBoxIcon.Error)
             TextBox_Datenordner.Text = ""
@@ -230,8 +230,7 @@ Public Class Frm_Sicherungsdienst
         OldDatenPfad = Textbox_Quellpfad.Text
         FolderBrowserDialog1.ShowNewFolderButton = True
         FolderBrowserDialog1.RootFolder = System.Environment.SpecialFolder.MyComputer
-        FolderBrowserDialog1.ShowDialog()
-        Textbox_Quellpfad.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then Textbox_Quellpfad.Text = FolderBrowserDialog1.SelectedPath
         If Textbox_Quellpfad.Text = "" Then Textbox_Quellpfad.Text = OldDatenPfad
         If Textbox_Quellpfad.Text = "" Then Exit Sub
 
@@ -249,8 +248,7 @@ Public Class Frm_Sicherungsdienst
             Exit Sub
         End If
         My.Settings.FlexX_Datenverzeichnis = Textbox_Quellpfad.Text
-        ' The stored source always ends with a backslash; the target check in
-        ' Btn_Pfadaendern_Click relies on that.
+        ' The source chosen here is stored with a trailing backslash.
         If Microsoft.VisualBasic.Right(My.Settings.FlexX_Datenverzeichnis, 1) <> "\" Then My.Settings.FlexX_Datenverzeichnis += "\"
         My.Settings.Save()
         If Textbox_Quellpfad.Text <> "" Then Textbox_Quellpfad.BackColor = Color.White
@@ -278,6 +276,9 @@ Public Class Frm_Sicherungsdienst
         Else 'Unbekannter Ordnername
             sicherungsname = "1.Sicherung_" + Environment.MachineName + "_" + Now.ToShortDateString + ".zip"
         End If
+        ' A short date with slashes would put folders into the name.
+        sicherungsname = sicherungsname.Replace("/", "-")
+        ErsterSicherungsname = sicherungsname
         NotifyIcon1.BalloonTipText = "Sicherung in " & System.IO.Path.Combine(My.Settings.BackupOrdner, sicherungsname) & " wird durchgeführt ..."
         NotifyIcon1.ShowBalloonTip(30000)
         Dim Quellpfad As String = ""
@@ -294,31 +295,38 @@ Public Class Frm_Sicherungsdienst
             If Not System.IO.Directory.Exists(Quellpfad) Then
                 System.IO.Directory.CreateDirectory(Quellpfad)
             End If
-            Dim FileNames As String() = System.IO.Directory.GetFiles(My.Settings.FlexX_Datenverzeichnis, "*.*", System.IO.SearchOption.AllDirectories)
-            Dim strQuelldatei As String = ""
-            Dim strRechtsAlsQuellpfad As String = ""
-            Dim strNeuerDateiname As String = ""
-            Dim strNeuerPfad As String = ""
-            For Each strQuelldatei In FileNames
-                ' The relative path is the file path minus the source root length and one
-                ' separator character. Files are copied under the same subfolders into the staging
-                ' folder, so the archive keeps the source layout.
-                strRechtsAlsQuellpfad = Microsoft.VisualBasic.Right(strQuelldatei, Len(strQuelldatei) - Len(My.Settings.FlexX_Datenverzeichnis) - 1)
-                ' Each test is a substring match against the full path, not only the file name or
-                ' extension. "\Hand" skips any folder whose name starts with Hand, and ".exe" also
-                ' matches a folder name that contains it. InStr here compares case-sensitively
-                ' under the default Binary comparison.
-                If (InStr(strQuelldatei, "\Download\") = 0) And (InStr(strQuelldatei, "\Hand") = 0) And (InStr(strQuelldatei, "\PDF\") = 0) And (InStr(strQuelldatei, "\Mobile\") = 0) And (InStr(strQuelldatei, "\Temp\") = 0) And (InStr(strQuelldatei, ".exe") = 0) And (InStr(strQuelldatei, ".ico") = 0) And (InStr(strQuelldatei, ".tmp") = 0) And (InStr(strQuelldatei, ".dll") = 0) Then 'wenn nicht eine exe, dll, ico - Datei oder bestimmter Ordner
-                    strNeuerDateiname = System.IO.Path.GetFileName(strRechtsAlsQuellpfad)
-                    ' This keeps only the relative directory including its trailing backslash,
-                    ' e.g. "Sub\a.txt" gives "Sub\", and "a.txt" gives "".
-                    strNeuerPfad = Microsoft.VisualBasic.Left(strRechtsAlsQuellpfad, Len(strRechtsAlsQuellpfad) - Len(strNeuerDateiname))
-                    If Not System.IO.Directory.Exists(System.IO.Path.Combine(Quellpfad, strNeuerPfad)) Then
-                        System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Quellpfad, strNeuerPfad))
+            Try
+                Dim FileNames As String() = System.IO.Directory.GetFiles(My.Settings.FlexX_Datenverzeichnis.TrimEnd("\"c), "*.*", System.IO.SearchOption.AllDirectories)
+                Dim strQuelldatei As String = ""
+                Dim strRechtsAlsQuellpfad As String = ""
+                Dim strNeuerDateiname As String = ""
+                Dim strNeuerPfad As String = ""
+                For Each strQuelldatei In FileNames
+                    ' The relative path is the file path minus the source root length and one
+                    ' separator character. Files are copied under the same subfolders into the staging
+                    ' folder, so the archive keeps the source layout.
+                    strRechtsAlsQuellpfad = Microsoft.VisualBasic.Right(strQuelldatei, Len(strQuelldatei) - Len(My.Settings.FlexX_Datenverzeichnis.TrimEnd("\"c)) - 1)
+                    ' Each test is a substring match against the full path, not only the file name or
+                    ' extension. "\Hand" skips any folder whose name starts with Hand, and ".exe" also
+                    ' matches a folder name that contains it. InStr here compares case-sensitively
+                    ' under the default Binary comparison.
+                    If (InStr(strQuelldatei, "\Download\") = 0) And (InStr(strQuelldatei, "\Hand") = 0) And (InStr(strQuelldatei, "\PDF\") = 0) And (InStr(strQuelldatei, "\Mobile\") = 0) And (InStr(strQuelldatei, "\Temp\") = 0) And (InStr(strQuelldatei, ".exe") = 0) And (InStr(strQuelldatei, ".ico") = 0) And (InStr(strQuelldatei, ".tmp") = 0) And (InStr(strQuelldatei, ".dll") = 0) Then 'wenn nicht eine exe, dll, ico - Datei oder bestimmter Ordner
+                        strNeuerDateiname = System.IO.Path.GetFileName(strRechtsAlsQuellpfad)
+                        ' This keeps only the relative directory including its trailing backslash,
+                        ' e.g. "Sub\a.txt" gives "Sub\", and "a.txt" gives "".
+                        strNeuerPfad = Microsoft.VisualBasic.Left(strRechtsAlsQuellpfad, Len(strRechtsAlsQuellpfad) - Len(strNeuerDateiname))
+                        If Not System.IO.Directory.Exists(System.IO.Path.Combine(Quellpfad, strNeuerPfad)) Then
+                            System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Quellpfad, strNeuerPfad))
+                        End If
+                        FileCopy(strQuelldatei, System.IO.Path.Combine(Quellpfad, strRechtsAlsQuellpfad))
                     End If
-                    FileCopy(strQuelldatei, System.IO.Path.Combine(Quellpfad, strRechtsAlsQuellpfad))
-                End If
-            Next
+                Next
+            Catch
+                NotifyIcon1.BalloonTipText = "Sicherung in " & System.IO.Path.Combine(My.Settings.BackupOrdner, sicherungsname) & " fehlgeschlagen!" & vbNewLine & Err.Description
+                NotifyIcon1.ShowBalloonTip(30000)
+                Me.Enabled = True
+                Exit Sub
+            End Try
 
 
         Else                                                'Sicherung in den Originalordner ohne Ausschluss der exe-Dateien
@@ -368,6 +376,9 @@ Public Class Frm_Sicherungsdienst
         Else 'Unbekannter Ordnername
             sicherungsname = "2.Sicherung_" + Environment.MachineName + "_" + Now.ToShortDateString + ".zip"
         End If
+        sicherungsname = sicherungsname.Replace("/", "-")
+        ' Both sources with the same kind would otherwise write the same archive.
+        If sicherungsname = ErsterSicherungsname Then sicherungsname = "2." + sicherungsname
         NotifyIcon1.BalloonTipText = "Sicherung in " & System.IO.Path.Combine(My.Settings.BackupOrdner, sicherungsname) & " wird durchgeführt ..."
         NotifyIcon1.ShowBalloonTip(30000)
         Dim Quellpfad As String = ""
@@ -381,24 +392,31 @@ Public Class Frm_Sicherungsdienst
             If Not System.IO.Directory.Exists(Quellpfad) Then
                 System.IO.Directory.CreateDirectory(Quellpfad)
             End If
-            Dim FileNames As String() = System.IO.Directory.GetFiles(My.Settings.FlexX_Datenverzeichnis2, "*.*", System.IO.SearchOption.AllDirectories)
-            Dim strQuelldatei As String = ""
-            Dim strRechtsAlsQuellpfad As String = ""
-            Dim strNeuerDateiname As String = ""
-            Dim strNeuerPfad As String = ""
-            For Each strQuelldatei In FileNames
-                ' The second source uses the same copy and filter rules as the first and the same
-                ' staging folder.
-                strRechtsAlsQuellpfad = Microsoft.VisualBasic.Right(strQuelldatei, Len(strQuelldatei) - Len(My.Settings.FlexX_Datenverzeichnis2) - 1)
-                If (InStr(strQuelldatei, "\Download\") = 0) And (InStr(strQuelldatei, "\Hand") = 0) And (InStr(strQuelldatei, "\PDF\") = 0) And (InStr(strQuelldatei, "\Mobile\") = 0) And (InStr(strQuelldatei, "\Temp\") = 0) And (InStr(strQuelldatei, ".exe") = 0) And (InStr(strQuelldatei, ".ico") = 0) And (InStr(strQuelldatei, ".tmp") = 0) And (InStr(strQuelldatei, ".dll") = 0) Then 'wenn nicht eine exe, dll, ico - Datei oder bestimmter Ordner
-                    strNeuerDateiname = System.IO.Path.GetFileName(strRechtsAlsQuellpfad)
-                    strNeuerPfad = Microsoft.VisualBasic.Left(strRechtsAlsQuellpfad, Len(strRechtsAlsQuellpfad) - Len(strNeuerDateiname))
-                    If Not System.IO.Directory.Exists(System.IO.Path.Combine(Quellpfad, strNeuerPfad)) Then
-                        System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Quellpfad, strNeuerPfad))
+            Try
+                Dim FileNames As String() = System.IO.Directory.GetFiles(My.Settings.FlexX_Datenverzeichnis2.TrimEnd("\"c), "*.*", System.IO.SearchOption.AllDirectories)
+                Dim strQuelldatei As String = ""
+                Dim strRechtsAlsQuellpfad As String = ""
+                Dim strNeuerDateiname As String = ""
+                Dim strNeuerPfad As String = ""
+                For Each strQuelldatei In FileNames
+                    ' The second source uses the same copy and filter rules as the first and the same
+                    ' staging folder.
+                    strRechtsAlsQuellpfad = Microsoft.VisualBasic.Right(strQuelldatei, Len(strQuelldatei) - Len(My.Settings.FlexX_Datenverzeichnis2.TrimEnd("\"c)) - 1)
+                    If (InStr(strQuelldatei, "\Download\") = 0) And (InStr(strQuelldatei, "\Hand") = 0) And (InStr(strQuelldatei, "\PDF\") = 0) And (InStr(strQuelldatei, "\Mobile\") = 0) And (InStr(strQuelldatei, "\Temp\") = 0) And (InStr(strQuelldatei, ".exe") = 0) And (InStr(strQuelldatei, ".ico") = 0) And (InStr(strQuelldatei, ".tmp") = 0) And (InStr(strQuelldatei, ".dll") = 0) Then 'wenn nicht eine exe, dll, ico - Datei oder bestimmter Ordner
+                        strNeuerDateiname = System.IO.Path.GetFileName(strRechtsAlsQuellpfad)
+                        strNeuerPfad = Microsoft.VisualBasic.Left(strRechtsAlsQuellpfad, Len(strRechtsAlsQuellpfad) - Len(strNeuerDateiname))
+                        If Not System.IO.Directory.Exists(System.IO.Path.Combine(Quellpfad, strNeuerPfad)) Then
+                            System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Quellpfad, strNeuerPfad))
+                        End If
+                        FileCopy(strQuelldatei, System.IO.Path.Combine(Quellpfad, strRechtsAlsQuellpfad))
                     End If
-                    FileCopy(strQuelldatei, System.IO.Path.Combine(Quellpfad, strRechtsAlsQuellpfad))
-                End If
-            Next
+                Next
+            Catch
+                NotifyIcon1.BalloonTipText = "Sicherung in " & System.IO.Path.Combine(My.Settings.BackupOrdner, sicherungsname) & " fehlgeschlagen!" & vbNewLine & Err.Description
+                NotifyIcon1.ShowBalloonTip(30000)
+                Me.Enabled = True
+                Exit Sub
+            End Try
 
 
         Else                                                'Sicherung in den Originalordner ohne Ausschluss der exe-Dateien
@@ -511,8 +529,7 @@ Public Class Frm_Sicherungsdienst
         OldDatenPfad = Textbox_Quellpfad2.Text
         FolderBrowserDialog1.ShowNewFolderButton = True
         FolderBrowserDialog1.RootFolder = System.Environment.SpecialFolder.MyComputer
-        FolderBrowserDialog1.ShowDialog()
-        Textbox_Quellpfad2.Text = FolderBrowserDialog1.SelectedPath
+        If FolderBrowserDialog1.ShowDialog() = DialogResult.OK Then Textbox_Quellpfad2.Text = FolderBrowserDialog1.SelectedPath
         If Textbox_Quellpfad2.Text = "" Then Textbox_Quellpfad2.Text = OldDatenPfad
         If Textbox_Quellpfad2.Text = "" Then Exit Sub
 

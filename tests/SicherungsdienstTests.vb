@@ -92,9 +92,10 @@ Public Class SicherungsdienstTests
     <Fact>
     Public Sub SicherungJetzt_ArtAusOrdnername_ZweiterLaufErsetzt_FehlerImBallon()
         Dim Quelle1 = Quelle("HotelEasy", "a.txt", "x.exe")
-        Using Form = Gestartet(Quelle1)
+        Using Form = Gestartet(Quelle1, Quelle("Easy2", "c.txt"))
             Form.Btn_sicherung.PerformClick()
             Assert.Equal({"a.txt", "x.exe"}, Eintraege("HotelEasy_" & Tag))
+            Assert.Equal({"c.txt"}, Eintraege("2.HotelEasy_" & Tag))
 
             File.WriteAllText(Path.Combine(Quelle1, "neu.txt"), "neu")
             Form.JetztDatenSichernToolStripMenuItem.PerformClick()
@@ -144,7 +145,9 @@ Public Class SicherungsdienstTests
 
     <Fact>
     Public Sub Intervall_BeiNullWirdGesichertUndNeuGezaehlt()
-        Using Form = Gestartet(Quelle("Daten", "a.txt"), "", 4)
+        Einstellungen.DateienAusschliessen = True
+        Dim Quelle1 = Quelle("Daten", "a.txt")
+        Using Form = Gestartet(Quelle1, "", 4)
             Form.CountDownRegelmaessig = 2
             Ereignis(Form, "Timer1_Tick")
             Assert.Equal("Nächste Sicherung in 1 Sekunden", Form.lbl_counter.Text)
@@ -152,6 +155,12 @@ Public Class SicherungsdienstTests
             Ereignis(Form, "Timer1_Tick")
             Assert.True(File.Exists(Path.Combine(Ziel, "1." & Tag)))
             Assert.Equal(30 * 60, Form.CountDownRegelmaessig)
+
+            Directory.Delete(Quelle1, True)
+            Form.CountDownRegelmaessig = 1
+            Ereignis(Form, "Timer1_Tick")
+            Assert.Contains("fehlgeschlagen", Form.NotifyIcon1.BalloonTipText)
+            Assert.True(Form.Enabled And Form.Timer1.Enabled)
         End Using
     End Sub
 
