@@ -462,12 +462,8 @@ Public Class Frm_Sicherungsdienst
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         If CheckBox3.Checked = True Then
-            Dim y As Int64
             'Sicherungen alle xy Minuten durchführen
             CountDownRegelmaessig -= 1
-            If CountDownRegelmaessig > 0 Then
-                y = CountDownRegelmaessig / 60
-            End If
             lbl_counter.Text = "Nächste Sicherung in " & CountDownRegelmaessig & " Sekunden"
             ' This fires only when the counter reaches exactly 0. With a stored interval of 0 the
             ' counter starts at 0, goes negative on the first tick and this branch never fires.
