@@ -59,7 +59,7 @@ Public Class Frm_Sicherungsdienst
         If e.CloseReason = CloseReason.UserClosing Then
             Dim msgResult = MessageBox.Show("Möchten Sie den Sicherungsdienst wirklich beenden?", "Sicherungsdienst beenden",
                                             MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If msgResult = MsgBoxResult.No Then
+            If msgResult = DialogResult.No Then
                 e.Cancel = True
                 Exit Sub
             Else
@@ -71,7 +71,7 @@ Public Class Frm_Sicherungsdienst
     Private Sub Frm_Sicherungsdienst_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
         ' End terminates at once without FormClosing, so neither the confirmation nor the settings
         ' save runs.
-        If e.KeyValue = 191 Then End
+        If e.KeyValue = Keys.OemQuestion Then End
     End Sub
 
     Private Sub Frm_Sicherungsdienst_Load(sender As Object, e As EventArgs) Handles Me.Load
